@@ -218,7 +218,7 @@ Public Class DMInterface
                 Next
 
                 For Each e As ZipEntry In zip
-                    e.Extract(ZipExtractFolder, True)
+                    e.Extract(ZipExtractFolder, ExtractExistingFileAction.OverwriteSilently)
 
                 Next
 
