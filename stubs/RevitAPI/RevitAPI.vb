@@ -89,8 +89,9 @@ Namespace Autodesk.Revit.UI
     Public Class PushButton
         Public ReadOnly Property Data As PushButtonData
         Public Property ToolTip As String
-        Public Property LargeImage As System.Windows.Media.ImageSource
-        Public Property Image As System.Windows.Media.ImageSource
+        ' WPF ImageSources in Revit; Object here, so that the stand-in loads under Mono, which has no WPF.
+        Public Property LargeImage As Object
+        Public Property Image As Object
         Public Sub New(ByVal buttonData As PushButtonData)
             Data = buttonData
         End Sub
