@@ -119,7 +119,7 @@ Public Class DMInterface
                     Dim PushDPick As PushButton = CType(currentPanel.AddItem(buttonDataPick), PushButton)
                     PushDPick.ToolTip = tooltipPick
                     PushDPick.LargeImage = GetImageStream(smallimage32Pick)
-                    PushDPick.Image = GetImageStream(smallimage32Pick)
+                    PushDPick.Image = GetImageStream(smallimage16Pick)
 
 
                     Dim contextHelpPick As New ContextualHelp(ContextualHelpType.Url, contexthelp)
@@ -150,7 +150,7 @@ Public Class DMInterface
                     Dim PushDPick As PushButton = CType(currentPanel.AddItem(buttonDataPick), PushButton)
                     PushDPick.ToolTip = tooltipPick
                     PushDPick.LargeImage = GetImageStream(smallimage32Pick)
-                    PushDPick.Image = GetImageStream(smallimage32Pick)
+                    PushDPick.Image = GetImageStream(smallimage16Pick)
 
 
                     Dim contextHelpPick As New ContextualHelp(ContextualHelpType.Url, contexthelp)
