@@ -239,12 +239,11 @@ Public Class DMInterface
 
         If HKCU Then
 
-            If Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\" + regpath + "\" + subpath, True) Is Nothing Then
+            oKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\" + regpath + "\" + subpath, True)
+            If oKey Is Nothing Then
                 oReg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE", True)
                 oKey = oReg.CreateSubKey(regpath + "\" + subpath)
                 oReg.Close()
-            Else
-                oKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\" + regpath + "\" + subpath, True)
             End If
 
         Else
@@ -252,24 +251,22 @@ Public Class DMInterface
 
             If currentIdentity.IsInRole(WindowsBuiltInRole.Administrator) = False Then
 
-                If Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Classes\VirtualStore\MACHINE\SOFTWARE\" + regpath + "\" + subpath, True) Is Nothing Then
+                oKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Classes\VirtualStore\MACHINE\SOFTWARE\" + regpath + "\" + subpath, True)
+                If oKey Is Nothing Then
 
                     oReg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Classes\VirtualStore\MACHINE\SOFTWARE\", True)
                     oKey = oReg.CreateSubKey(regpath + "\" + subpath)
                     oReg.Close()
-                Else
-                    oKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Classes\VirtualStore\MACHINE\SOFTWARE\" + regpath + "\" + subpath, True)
 
                 End If
             Else
 
-                If Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\" + regpath + "\" + subpath, True) Is Nothing Then
+                oKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\" + regpath + "\" + subpath, True)
+                If oKey Is Nothing Then
 
                     oReg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE", True)
                     oKey = oReg.CreateSubKey(regpath + "\" + subpath)
                     oReg.Close()
-                Else
-                    oKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\" + regpath + "\" + subpath, True)
 
 
                 End If
