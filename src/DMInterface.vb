@@ -160,11 +160,11 @@ Public Class DMInterface
             End If
 
 
-            Dim defenderUpdateFile As String = ReadReg(False, "Update", "Download File")
+            Dim updateFile As String = ReadReg(False, "Update", "Download File")
 
-            If defenderUpdateFile.Trim <> "" Then
-                If IO.File.Exists(defenderUpdateFile) Then
-                    Dim OK As Boolean = unzipfile(My.Application.Info.DirectoryPath, defenderUpdateFile)
+            If updateFile.Trim <> "" Then
+                If IO.File.Exists(updateFile) Then
+                    Dim OK As Boolean = unzipfile(My.Application.Info.DirectoryPath, updateFile)
 
                     If OK Then
                         SaveReg(False, "Update", "Status", True)
