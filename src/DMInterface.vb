@@ -50,19 +50,19 @@ Public Class DMInterface
             Dim buttonname As String = "Drawing Manager"
             Dim tooltip As String = "PELLAREL Drawing Manager"
             Dim contexthelp As String = "http://help.rtvtools.example/support/categories/drawing-manager/"
-            Dim smallimage32 As String = "PELLAREL_Thumbnail_DM_32x32_96dpi.png"
+            Dim largeimage32 As String = "PELLAREL_Thumbnail_DM_32x32_96dpi.png"
             Dim smallimage16 As String = "PELLAREL_Thumbnail_DM_16x16_96dpi.png"
 
             Dim buttonnamePick As String = "Pick Points"
             Dim loc_clStartPick As String = "PELLAREL.clStartPick"
             Dim tooltipPick As String = "Pick the point locations for Drawing Manager titleblocks."
-            Dim smallimage32Pick As String = "PELLAREL_DM_Pick_Points_32x32_96dpi.png"
+            Dim largeimage32Pick As String = "PELLAREL_DM_Pick_Points_32x32_96dpi.png"
             Dim smallimage16Pick As String = "PELLAREL_DM_Pick_Points_16x16_96dpi.png"
 
             Dim buttonnameSync As String = "Required Sync"
             Dim loc_clStartRequiredSync As String = "PELLAREL.clStartRequiredSync"
             Dim tooltipSync As String = "Sheets that require synchronising."
-            Dim smallimage32Sync As String = "PELLAREL_DM_Req_Sync_12x12.png"
+            Dim largeimage32Sync As String = "PELLAREL_DM_Req_Sync_12x12.png"
             Dim smallimage16Sync As String = "PELLAREL_DM_Req_Sync_12x12.png"
 
             Dim parSTRRibPan As String = "PELLAREL Drawing Manager"
@@ -110,7 +110,7 @@ Public Class DMInterface
 
                     Dim PushD1 As PushButton = CType(currentPanel.AddItem(buttonData), PushButton)
                     PushD1.ToolTip = tooltip
-                    PushD1.LargeImage = GetImageStream(smallimage32)
+                    PushD1.LargeImage = GetImageStream(largeimage32)
                     PushD1.Image = GetImageStream(smallimage16)
 
                     Dim contextHelp1 As New ContextualHelp(ContextualHelpType.Url, contexthelp)
@@ -118,7 +118,7 @@ Public Class DMInterface
 
                     Dim PushDPick As PushButton = CType(currentPanel.AddItem(buttonDataPick), PushButton)
                     PushDPick.ToolTip = tooltipPick
-                    PushDPick.LargeImage = GetImageStream(smallimage32Pick)
+                    PushDPick.LargeImage = GetImageStream(largeimage32Pick)
                     PushDPick.Image = GetImageStream(smallimage16Pick)
 
 
@@ -140,7 +140,7 @@ Public Class DMInterface
 
                 Dim PushD1 As PushButton = CType(currentPanel.AddItem(buttonData), PushButton)
                 PushD1.ToolTip = tooltip
-                PushD1.LargeImage = GetImageStream(smallimage32)
+                PushD1.LargeImage = GetImageStream(largeimage32)
                 PushD1.Image = GetImageStream(smallimage16)
 
                 Dim contextHelp1 As New ContextualHelp(ContextualHelpType.Url, contexthelp)
@@ -149,7 +149,7 @@ Public Class DMInterface
 
                     Dim PushDPick As PushButton = CType(currentPanel.AddItem(buttonDataPick), PushButton)
                     PushDPick.ToolTip = tooltipPick
-                    PushDPick.LargeImage = GetImageStream(smallimage32Pick)
+                    PushDPick.LargeImage = GetImageStream(largeimage32Pick)
                     PushDPick.Image = GetImageStream(smallimage16Pick)
 
 
