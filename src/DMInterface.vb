@@ -67,8 +67,8 @@ Public Class DMInterface
 
             Dim parSTRRibPan As String = "PELLAREL Drawing Manager"
 
-            Dim location_PELLAREL_DM As String = Me.GetType().Assembly.Location
-            Dim locationdll_PELLAREL_DM As String = location_PELLAREL_DM.Replace(dll, loc_PELLAREL_DM)
+            Dim locationdll As String = Me.GetType().Assembly.Location
+            Dim locationdll_PELLAREL_DM As String = locationdll.Replace(dll, loc_PELLAREL_DM)
 
             Dim panelExists As Boolean = False
             Dim currentPanel As RibbonPanel
