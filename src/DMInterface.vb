@@ -247,9 +247,9 @@ Public Class DMInterface
             End If
 
         Else
-            Dim currentIdentity = New WindowsPrincipal(WindowsIdentity.GetCurrent)
+            Dim currentPrincipal = New WindowsPrincipal(WindowsIdentity.GetCurrent)
 
-            If currentIdentity.IsInRole(WindowsBuiltInRole.Administrator) = False Then
+            If currentPrincipal.IsInRole(WindowsBuiltInRole.Administrator) = False Then
 
                 oKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Classes\VirtualStore\MACHINE\SOFTWARE\" + regpath + "\" + subpath, True)
                 If oKey Is Nothing Then
@@ -286,9 +286,9 @@ Public Class DMInterface
             oKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\" + regpath + "\" + subpath, False)
 
         Else
-            Dim currentIdentity = New WindowsPrincipal(WindowsIdentity.GetCurrent)
+            Dim currentPrincipal = New WindowsPrincipal(WindowsIdentity.GetCurrent)
 
-            If currentIdentity.IsInRole(WindowsBuiltInRole.Administrator) = False Then
+            If currentPrincipal.IsInRole(WindowsBuiltInRole.Administrator) = False Then
 
                 oKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Classes\VirtualStore\MACHINE\SOFTWARE\" + regpath + "\" + subpath, False)
             Else
