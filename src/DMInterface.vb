@@ -187,10 +187,10 @@ Public Class DMInterface
 
     End Function
 
-    Private Function GetImageStream(ByVal ImageFullPath As String) As System.Windows.Media.ImageSource
+    Private Function GetImageStream(ByVal ImageResourceName As String) As System.Windows.Media.ImageSource
 
 
-        Dim resourceImage As IO.Stream = My.Application.GetType.Assembly.GetManifestResourceStream(ImageFullPath)
+        Dim resourceImage As IO.Stream = My.Application.GetType.Assembly.GetManifestResourceStream(ImageResourceName)
 
         If resourceImage IsNot Nothing Then
             Dim decoder As New System.Windows.Media.Imaging.PngBitmapDecoder(resourceImage, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.Default)
