@@ -75,7 +75,6 @@ Public Class DMInterface
             Dim parSTRRibTAB As String = "PELLAREL Tools"
             ribbonPanels = Nothing
 
-            Dim beforeTAB As Boolean = True
             Dim beforeTABraised As Boolean = False
 
             Try
@@ -83,7 +82,6 @@ Public Class DMInterface
 
             Catch ex As Exception
 
-                beforeTAB = False
                 Try
                     app.CreateRibbonTab(parSTRRibTAB)
                     ribbonPanels = app.GetRibbonPanels(parSTRRibTAB)
